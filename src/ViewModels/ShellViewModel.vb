@@ -387,7 +387,7 @@ Namespace ViewModels
                 ' Impediments may be Nothing; that counts as 0 open blockers.
                 If _projectService.CurrentProject.Impediments IsNot Nothing Then
                     ' Only Open and InProgress count as blockers; any other status is left out.
-                    ImpedimentCount = _projectService.CurrentProject.Impediments.Count(Function(imp) imp.Status = ImpedimentStatus.Open OrElse imp.Status = ImpedimentStatus.InProgress)
+                    ImpedimentCount = _projectService.CurrentProject.Impediments.Where(Function(imp) imp.Status = ImpedimentStatus.Open OrElse imp.Status = ImpedimentStatus.InProgress).Count()
                 Else
                     ImpedimentCount = 0
                 End If

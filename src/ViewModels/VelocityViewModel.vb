@@ -206,7 +206,7 @@ Namespace ViewModels
 
                 ' This counts items that started in this sprint and rolled over at least once,
                 ' wherever they sit now.
-                Dim rolloverCount = _projectService.CurrentProject.Backlog.Count(Function(b) b.OriginalSprintId.HasValue AndAlso b.OriginalSprintId.Value = completedSprint.Id AndAlso b.RolloverCount > 0)
+                Dim rolloverCount = _projectService.CurrentProject.Backlog.Where(Function(b) b.OriginalSprintId.HasValue AndAlso b.OriginalSprintId.Value = completedSprint.Id AndAlso b.RolloverCount > 0).Count()
 
                 _sprintComparisonTable.Add(New SprintComparisonRow With {
                     .SprintName = sprintName,
