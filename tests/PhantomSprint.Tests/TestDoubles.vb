@@ -60,3 +60,72 @@ Friend Module TestSupport
     End Function
 
 End Module
+
+''' <summary>
+''' Answers the dialogs as a user would: each editor runs Edit on the object it is handed (the test
+''' fills it in there) and returns its answer; confirmations return Confirm. ConfirmSaveChanges
+''' names WPF's MessageBoxResult, which cannot load here: a class of this assembly that
+''' implemented it would fail to load, so that one member is left to the program's own
+''' SprintDialogService (never called here) and the rest are implemented anew.
+''' </summary>
+Friend Class FakeDialogService
+    Inherits SprintDialogService
+    Implements ISprintDialogService
+
+    Public Edit As Func(Of Object, Boolean) = Function(target) True
+    Public Confirm As Boolean = True
+    Public OpenFilePath As String
+    Public SaveFilePath As String
+    Public NewProject As SprintProject
+    Public ClosureResult As SprintClosureResult
+    Public ImportResult As PhantomImportResult
+    Public ReadOnly Messages As New List(Of String)
+
+    Public Shadows Function ShowOpenFileDialog(filter As String) As String Implements ISprintDialogService.ShowOpenFileDialog
+        Return OpenFilePath
+    End Function
+
+    Public Shadows Function ShowSaveFileDialog(filter As String, defaultFileName As String) As String Implements ISprintDialogService.ShowSaveFileDialog
+        Return SaveFilePath
+    End Function
+
+    Public Shadows Function ShowConfirmation(title As String, message As String) As Boolean Implements ISprintDialogService.ShowConfirmation
+        Return Confirm
+    End Function
+
+    Public Shadows Sub ShowMessage(title As String, message As String) Implements ISprintDialogService.ShowMessage
+        Messages.Add(message)
+    End Sub
+
+    Public Shadows Function ShowNewSprintProjectWizard() As SprintProject Implements ISprintDialogService.ShowNewSprintProjectWizard
+        Return NewProject
+    End Function
+
+    Public Shadows Function ShowBacklogItemEditor(item As BacklogItem, project As SprintProject) As Boolean Implements ISprintDialogService.ShowBacklogItemEditor
+        Return Edit(item)
+    End Function
+
+    Public Shadows Function ShowSprintEditor(sprint As Sprint, project As SprintProject) As Boolean Implements ISprintDialogService.ShowSprintEditor
+        Return Edit(sprint)
+    End Function
+
+    Public Shadows Function ShowSprintClosure(sprint As Sprint, project As SprintProject) As SprintClosureResult Implements ISprintDialogService.ShowSprintClosure
+        Return ClosureResult
+    End Function
+
+    Public Shadows Function ShowTeamMemberEditor(member As TeamMember) As Boolean Implements ISprintDialogService.ShowTeamMemberEditor
+        Return Edit(member)
+    End Function
+
+    Public Shadows Function ShowEpicEditor(epic As Epic, project As SprintProject) As Boolean Implements ISprintDialogService.ShowEpicEditor
+        Return Edit(epic)
+    End Function
+
+    Public Shadows Function ShowImpedimentEditor(impediment As Impediment, project As SprintProject) As Boolean Implements ISprintDialogService.ShowImpedimentEditor
+        Return Edit(impediment)
+    End Function
+
+    Public Shadows Function ShowPhantomImport(project As SprintProject) As PhantomImportResult Implements ISprintDialogService.ShowPhantomImport
+        Return ImportResult
+    End Function
+End Class
