@@ -274,6 +274,11 @@ Public Class BurndownViewModel
 
         Dim projection = _burndownService.CalculateProjection(_selectedSprint.DailyBurndown.OrderBy(Function(e) e.Date).ToList(), _selectedSprint.EndDate)
         If projection.HasValue Then
+            ' The projection line runs from the last actual point to no work remaining on the
+            ' projected date (in burnup mode, to the latest total), in the same day units as X.
+            Dim lastActual = _actualSeries.Last()
+            _projectionSeries.Add(New ChartPoint() With {.X = lastActual.X, .Y = lastActual.Y, .Label = lastActual.Label})
+            _projectionSeries.Add(New ChartPoint() With {.X = CInt((projection.Value.Date - _selectedSprint.StartDate.Date).TotalDays), .Y = If(_isBurndownView, 0, CompletedPoints + RemainingPoints), .Label = projection.Value.ToString("MMM d")})
             ' A projection that falls exactly on the end date still counts as on track.
             If projection.Value <= _selectedSprint.EndDate Then
                 ProjectionText = $"On track to complete by {projection.Value:MMM d}"

@@ -249,7 +249,7 @@ Namespace ViewModels
                 _cumulativeFlowData.Add(New CfdDataPoint With {
                .SprintIndex = sprintIndex,
                .Label = sprint.Name,
-               .BacklogCount = sprintItems.Where(Function(b) b.Status = SprintItemStatus.ToDo OrElse b.Status = SprintItemStatus.Ready).Count(),
+               .BacklogCount = sprintItems.Where(Function(b) b.Status = SprintItemStatus.Backlog OrElse b.Status = SprintItemStatus.Ready).Count(),
                .ToDoCount = sprintItems.Where(Function(b) b.Status = SprintItemStatus.ToDo).Count(),
                .InProgressCount = sprintItems.Where(Function(b) b.Status = SprintItemStatus.InProgress).Count(),
                .InReviewCount = sprintItems.Where(Function(b) b.Status = SprintItemStatus.InReview).Count(),

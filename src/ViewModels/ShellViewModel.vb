@@ -318,6 +318,11 @@ Namespace ViewModels
                     If Not SprintLicense.EnsureLicensed() Then Return
                     ' The "metrics" key opens VelocityViewModel.
                     _navigationService.NavigateTo(New VelocityViewModel(_projectService, _metricsService))
+                Case "flow"
+                    If Not SprintLicense.EnsureLicensed() Then Return
+                    _navigationService.NavigateTo(New MetricsViewModel(_projectService, _metricsService))
+                Case "review"
+                    _navigationService.NavigateTo(New SprintReviewViewModel(_projectService))
                 Case "settings"
                     _navigationService.NavigateTo(New SprintProjectSettingsViewModel(_projectService))
             End Select
