@@ -294,7 +294,7 @@ Namespace Services
             If plannedActionIds.Distinct.Count() <> plannedActionIds.Count() _
                     OrElse plannedActionIds.Any(
                         Function(id) Not _currentProject.Backlog.Any(
-                            Function(b) b.Id = id AndAlso b.SprintId = sprintId AndAlso b.Status <> SprintItemStatus.Done)) Then
+                            Function(b) b.Id = id AndAlso If(b.SprintId = sprintId, False) AndAlso b.Status <> SprintItemStatus.Done)) Then
                 Throw New ArgumentException(
                     "Each closure action must refer to a different item in this sprint.")
             End If
