@@ -290,11 +290,11 @@ Namespace Services
             ' untouched. An id listed twice, even in two different lists, fails the count check:
             ' five ids with one repeated give Distinct 4 against Count 5. Each id must also be an
             ' item of this sprint that is not already Done. An item in no sprint fails too,
-            ' because the nullable comparison yields Nothing.
+            ' because it has no SprintId.
             If plannedActionIds.Distinct.Count() <> plannedActionIds.Count() _
                     OrElse plannedActionIds.Any(
                         Function(id) Not _currentProject.Backlog.Any(
-                            Function(b) b.Id = id AndAlso b.SprintId = sprintId AndAlso b.Status <> SprintItemStatus.Done)) Then
+                            Function(b) b.Id = id AndAlso b.SprintId.HasValue AndAlso b.SprintId.Value = sprintId AndAlso b.Status <> SprintItemStatus.Done)) Then
                 Throw New ArgumentException(
                     "Each closure action must refer to a different item in this sprint.")
             End If
