@@ -288,6 +288,12 @@ Public Class SprintPlanningViewModel
         End If
 
         OnPropertyChanged(NameOf(ActiveSprint))
+        ' Starting, completing or cancelling changes the kept sprint's status, so its guard flags
+        ' are announced again.
+        OnPropertyChanged(NameOf(CanStartSprint))
+        OnPropertyChanged(NameOf(CanCompleteSprint))
+        OnPropertyChanged(NameOf(CanCancelSprint))
+        OnPropertyChanged(NameOf(CanEditSprint))
     End Sub
 
     Private Sub RefreshPanels()
