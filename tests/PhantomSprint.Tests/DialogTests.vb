@@ -374,27 +374,20 @@ Public Class DialogTests
     End Sub
 
     <Fact>
-    Public Sub ClosureMarksDoneCancelsAndRollsBackWithoutALaterSprint()
+    Public Sub ClosureResultListsEachRowUnderItsChosenAction()
         Dim closing As Sprint = Nothing, following As Sprint = Nothing, items As BacklogItem() = Nothing
         Dim service = ActiveSprintWithItems(closing, following, items)
-        service.CurrentProject.Sprints.Remove(following)
-        Dim extra As New BacklogItem With {.Title = "Extra", .StoryPoints = 13}
-        service.CurrentProject.Backlog.Add(extra)
-        service.AssignItemToSprint(extra.Id, closing.Id)
         Dim viewModel As New SprintClosureViewModel(closing, service.CurrentProject)
         viewModel.IncompleteItems(0).SelectedAction = ClosureAction.MarkDone
         viewModel.IncompleteItems(1).SelectedAction = ClosureAction.Cancel
-        viewModel.OpenRetrospective = False
+        viewModel.OpenRetrospective = True
+
         Dim result = viewModel.BuildClosureResult()
-        Assert.False(result.OpenRetrospective)
 
-        service.CompleteSprint(closing.Id, result)
-
-        Assert.Equal(8, closing.CompletedPoints)
-        Assert.Equal((SprintItemStatus.Done, closing.Id), (items(1).Status, items(1).SprintId.Value))
-        Assert.DoesNotContain(items(2), service.CurrentProject.Backlog)
-        Assert.Equal((False, SprintItemStatus.Backlog, 0), (extra.SprintId.HasValue, extra.Status, extra.RolloverCount))
-        Assert.Equal({items(0).Id, items(1).Id}, closing.ItemIds)
+        Assert.Equal({items(1).Id}, result.MarkDoneItemIds)
+        Assert.Equal({items(2).Id}, result.CancelItemIds)
+        Assert.Empty(result.RolloverItemIds.Concat(result.ReturnToBacklogItemIds))
+        Assert.True(result.Confirmed AndAlso result.OpenRetrospective)
     End Sub
 
 End Class

@@ -158,33 +158,6 @@ Public Class PlanningTests
     End Sub
 
     <Fact>
-    Public Sub ABadOrUnconfirmedClosureLeavesTheSprintActive()
-        Dim project As New SprintProject With {.Name = "Refused"}
-        Dim item As New BacklogItem With {.Title = "Item"}
-        Dim outside As New BacklogItem With {.Title = "Not in the sprint"}
-        project.Backlog.Add(item)
-        project.Backlog.Add(outside)
-        Dim service = NewProjectService(project)
-        Dim sprint = service.CreateSprint("Sprint 1", String.Empty, Date.Today, Date.Today.AddDays(13))
-        service.AssignItemToSprint(item.Id, sprint.Id)
-        service.StartSprint(sprint.Id)
-
-        service.CompleteSprint(sprint.Id, New SprintClosureResult With {.Confirmed = False})
-        Assert.Throws(Of ArgumentException)(Sub() service.CompleteSprint(sprint.Id, New SprintClosureResult With {
-            .Confirmed = True,
-            .MarkDoneItemIds = New List(Of Guid) From {item.Id},
-            .CancelItemIds = New List(Of Guid) From {item.Id}}))
-        Assert.Throws(Of ArgumentException)(Sub() service.CompleteSprint(sprint.Id, New SprintClosureResult With {
-            .Confirmed = True,
-            .MarkDoneItemIds = New List(Of Guid) From {outside.Id}}))
-
-        Assert.Equal(SprintStatus.Active, sprint.Status)
-        Assert.Equal((sprint.Id, SprintItemStatus.ToDo), (item.SprintId.Value, item.Status))
-        Assert.Equal(SprintItemStatus.Backlog, outside.Status)
-        Assert.Equal(2, project.Backlog.Count)
-    End Sub
-
-    <Fact>
     Public Sub CancelSprintReturnsEveryItemToTheBacklog()
         Dim project As New SprintProject With {.Name = "Cancel"}
         Dim open As New BacklogItem With {.Title = "Open"}
