@@ -314,6 +314,8 @@ Namespace ViewModels
                 ApplyFilters()
                 OnPropertyChanged(NameOf(TeamCapacityTotal))
                 OnPropertyChanged(NameOf(ActiveMemberCount))
+                ' The removed member's points leave the team total too.
+                OnPropertyChanged(NameOf(TotalAssignedPoints))
             End If
         End Sub
 
