@@ -26,7 +26,7 @@ Namespace Helpers
 
         Private Sub Hook(target As Object)
             If target Is Nothing OrElse TypeOf target Is String OrElse target.GetType().IsValueType OrElse Not _hooked.Add(target) Then Return
-            Dim notifier = TryCast(target, INotifyPropertyChanged)
+            Dim notifier = Model(target)
             If notifier IsNot Nothing Then AddHandler notifier.PropertyChanged, AddressOf OnPropertyChanged
             Dim collection = TryCast(target, INotifyCollectionChanged)
             If collection IsNot Nothing Then AddHandler collection.CollectionChanged, AddressOf OnCollectionChanged
@@ -37,7 +37,7 @@ Namespace Helpers
 
         Private Sub Unhook(target As Object)
             If target Is Nothing OrElse Not _hooked.Remove(target) Then Return
-            Dim notifier = TryCast(target, INotifyPropertyChanged)
+            Dim notifier = Model(target)
             If notifier IsNot Nothing Then RemoveHandler notifier.PropertyChanged, AddressOf OnPropertyChanged
             Dim collection = TryCast(target, INotifyCollectionChanged)
             If collection IsNot Nothing Then RemoveHandler collection.CollectionChanged, AddressOf OnCollectionChanged
@@ -47,18 +47,26 @@ Namespace Helpers
         End Sub
 
         ''' <summary>
-        ''' The items of a collection, and the reference-typed property values of an object that
-        ''' reports changes (the models and their lists).
+        ''' The target as a model that reports its property changes, or Nothing for a collection:
+        ''' an ObservableCollection also raises PropertyChanged (Count, Item[]) for every change
+        ''' its CollectionChanged already reports.
+        ''' </summary>
+        Private Shared Function Model(target As Object) As INotifyPropertyChanged
+            Return If(TypeOf target Is IEnumerable, Nothing, TryCast(target, INotifyPropertyChanged))
+        End Function
+
+        ''' <summary>
+        ''' The items of a collection, and the reference-typed property values of a model.
         ''' </summary>
         Private Shared Iterator Function Children(target As Object) As IEnumerable(Of Object)
-            If TypeOf target Is INotifyPropertyChanged Then
+            If Model(target) IsNot Nothing Then
                 For Each prop In target.GetType().GetProperties()
                     If prop.CanRead AndAlso prop.GetIndexParameters().Length = 0 AndAlso Not prop.PropertyType.IsValueType Then
                         Yield prop.GetValue(target)
                     End If
                 Next
             End If
-            If TypeOf target Is IEnumerable AndAlso TypeOf target IsNot String Then
+            If TypeOf target Is IEnumerable Then
                 For Each item In DirectCast(target, IEnumerable).Cast(Of Object)().ToList()
                     Yield item
                 Next
