@@ -21,7 +21,7 @@ Namespace ViewModels.Base
         ''' EventHandler). The handler is not called on subscribe.
         ''' </summary>
         Protected Sub ListenTo(Of TSource)(source As TSource, eventName As String, handler As EventHandler(Of EventArgs))
-            Dim info = If(source.GetType().GetEvent(eventName), GetType(TSource).GetEvent(eventName))
+            Dim info = GetType(TSource).GetEvent(eventName)
             If info Is Nothing Then Throw New ArgumentException($"{GetType(TSource).Name} has no event {eventName}.", NameOf(eventName))
             info.AddEventHandler(source, [Delegate].CreateDelegate(info.EventHandlerType, handler, NameOf(handler.Invoke)))
         End Sub
