@@ -109,8 +109,8 @@ Namespace Services
             Return Nothing
         End Function
 
-        Public Function ShowTeamMemberEditor(member As TeamMember) As Boolean Implements ISprintDialogService.ShowTeamMemberEditor
-            Dim dialog As New TeamMemberEditorDialog(member, Nothing) With {
+        Public Function ShowTeamMemberEditor(member As TeamMember, project As SprintProject) As Boolean Implements ISprintDialogService.ShowTeamMemberEditor
+            Dim dialog As New TeamMemberEditorDialog(member, project) With {
                 .Owner = Application.Current.MainWindow
             }
             Return dialog.ShowDialog() = True

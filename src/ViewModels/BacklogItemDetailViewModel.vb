@@ -390,12 +390,14 @@ Namespace ViewModels
                 .Title = "New sub-task",
                 .SortOrder = Me._subTasks.Count
             })
+            OnPropertyChanged(NameOf(SubTaskProgress))
         End Sub
 
         Private Sub RemoveSubTask(param As Object)
             Dim sub_ = TryCast(param, SubTask)
             If sub_ IsNot Nothing Then
                 Me._subTasks.Remove(sub_)
+                OnPropertyChanged(NameOf(SubTaskProgress))
             End If
         End Sub
 
@@ -403,6 +405,7 @@ Namespace ViewModels
             Dim sub_ = TryCast(param, SubTask)
             If sub_ IsNot Nothing Then
                 sub_.IsCompleted = Not sub_.IsCompleted
+                OnPropertyChanged(NameOf(SubTaskProgress))
             End If
         End Sub
 

@@ -337,7 +337,8 @@ Public Class SprintPlanningViewModel
     End Sub
 
     Private Sub CalculateVelocities()
-        _last5SprintVelocities.Clear()
+        ' A new list each time: WPF does not redraw a list it gets back by the same reference.
+        _last5SprintVelocities = New List(Of Integer)()
         If _projectService.IsProjectLoaded Then
             ' Only completed sprints count. The five with the latest end dates are used, newest
             ' first.

@@ -277,11 +277,13 @@ Namespace ViewModels
             DefaultSprintDuration = project.DefaultSprintDuration
             PointScale = project.PointScale
 
-            ' Board configuration
+            ' Board configuration: copies, so a grid edit reaches the project only through SaveSettings.
             _boardColumns.Clear()
             If project.BoardColumns IsNot Nothing Then
                 For Each column In project.BoardColumns
-                    _boardColumns.Add(column)
+                    _boardColumns.Add(New BoardColumn() With {
+                        .Id = column.Id, .Name = column.Name, .MappedStatus = column.MappedStatus,
+                        .WipLimit = column.WipLimit, .SortOrder = column.SortOrder, .Color = column.Color})
                 Next
             End If
 

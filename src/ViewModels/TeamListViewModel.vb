@@ -273,7 +273,7 @@ Namespace ViewModels
 
             ' The new member joins the project only if the editor returns True. Cancelling
             ' discards it.
-            If _dialogService.ShowTeamMemberEditor(newMember) Then
+            If _dialogService.ShowTeamMemberEditor(newMember, _projectService.CurrentProject) Then
                 _projectService.CurrentProject.TeamMembers.Add(newMember)
                 _allMembers.Add(BuildRow(newMember))
                 _projectService.MarkDirty()
@@ -289,7 +289,7 @@ Namespace ViewModels
 
             If row Is Nothing Then Return
 
-            If _dialogService.ShowTeamMemberEditor(row.Member) Then
+            If _dialogService.ShowTeamMemberEditor(row.Member, _projectService.CurrentProject) Then
                 _projectService.MarkDirty()
                 ' A full refresh rebuilds all rows, so edits to name, role or active status show
                 ' up in the filters and totals.

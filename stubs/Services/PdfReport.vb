@@ -16,7 +16,6 @@ Namespace Services
     Public NotInheritable Class PdfReport
 
         Private Const Margin As Double = 50
-        Private Const TitleSize As Double = 16
         Private Const TextSize As Double = 9
         Private Const LineHeight As Double = 12
 
@@ -24,19 +23,17 @@ Namespace Services
         End Sub
 
         ''' <summary>
-        ''' Writes an A4 PDF with the title in bold on the first page and each line of the text
-        ''' below it in a fixed-width font, starting a new page when one is full. Throws on
-        ''' failure.
+        ''' Writes an A4 PDF with the title in its document information and each line of the text
+        ''' in a fixed-width font, starting a new page when one is full. Callers pass the text's
+        ''' first line as the title, so the title is not drawn again. Throws on failure.
         ''' </summary>
         Public Shared Sub Write(title As String, text As String, filePath As String)
             Using builder As New PdfDocumentBuilder()
                 builder.DocumentInformation.Title = title
-                Dim titleFont = builder.AddStandard14Font(Standard14Font.HelveticaBold)
                 Dim textFont = builder.AddStandard14Font(Standard14Font.Courier)
                 Dim page = builder.AddPage(PageSize.A4)
                 Dim top = page.PageSize.Height - Margin
-                page.AddText(Writable(title), TitleSize, New PdfPoint(Margin, top), titleFont)
-                Dim y = top - TitleSize - LineHeight
+                Dim y = top
                 Dim lines = If(text, String.Empty).Replace(vbCrLf, vbLf).Split(ControlChars.Lf)
                 For Each line In lines
                     If y < Margin Then

@@ -127,7 +127,6 @@ Public Class DialogTests
 
     <Fact>
     Public Sub TeamMemberEditorAppliesEdits()
-        ' SprintDialogService.ShowTeamMemberEditor builds the view model without a project.
         Dim member As New TeamMember With {.FirstName = "Ana", .LastName = "Lima"}
         Dim viewModel As New TeamMemberDetailViewModel(member, Nothing) With {
             .FirstName = "Bea", .LastName = "Sousa", .Role = TeamRole.ScrumMaster, .Email = "bea@example.com",

@@ -86,6 +86,7 @@ Public Class ReportTests
             reports.ExportVelocityReportPdf(sprints, project, path)
             Dim velocity = ReadPdf(path)
             Assert.Equal("Velocity Report", velocity.Title)
+            Assert.Single(velocity.Text.Split("Velocity Report").Skip(1))
             Assert.Contains("Sprint 1 8 5 5", velocity.Text)
             Assert.Contains("Average Velocity: 8", velocity.Text)
 

@@ -12,7 +12,8 @@ Public Class SettingsScreenTests
     <Fact>
     Public Sub EditedSettingsAreSavedIntoTheProjectAndMarkedUnsaved()
         Dim project As New SprintProject With {.Name = "Before"}
-        project.BoardColumns.Add(New BoardColumn With {.Name = "To Do", .MappedStatus = SprintItemStatus.ToDo})
+        Dim toDo As New BoardColumn With {.Name = "To Do", .MappedStatus = SprintItemStatus.InProgress, .WipLimit = 3, .Color = "#F00"}
+        project.BoardColumns.Add(toDo)
         project.DefinitionOfDone.Add("Tested")
         Dim service = NewProjectService(project)
         Dim path = TempPath(".sprint")
@@ -22,17 +23,20 @@ Public Class SettingsScreenTests
             Assert.Equal(("Before", "Tested"), (settings.ProjectName, Assert.Single(settings.DefinitionOfDone)))
 
             settings.ProjectName = "After"
+            settings.BoardColumns(0).Name = "Doing"
             settings.AddColumnCommand.Execute(Nothing)
             settings.BoardColumns(1).Name = "Review"
             settings.AddDodItemCommand.Execute(Nothing)
             settings.DefinitionOfDone(1) = "Reviewed"
-            Assert.Equal(("Before", 1, 1), (project.Name, project.BoardColumns.Count, project.DefinitionOfDone.Count))
+            Assert.Equal(("Before", "To Do", 1, 1), (project.Name, toDo.Name, project.BoardColumns.Count, project.DefinitionOfDone.Count))
             Assert.False(service.HasUnsavedChanges)
 
             settings.SaveCommand.Execute(Nothing)
 
             Assert.Equal("After", project.Name)
-            Assert.Equal({("To Do", 0), ("Review", 1)}, project.BoardColumns.Select(Function(column) (column.Name, column.SortOrder)))
+            Assert.Equal({("Doing", 0), ("Review", 1)}, project.BoardColumns.Select(Function(column) (column.Name, column.SortOrder)))
+            Dim saved = project.BoardColumns(0)
+            Assert.Equal((toDo.Id, SprintItemStatus.InProgress, 3, "#F00"), (saved.Id, saved.MappedStatus, saved.WipLimit.Value, saved.Color))
             Assert.Equal({"Tested", "Reviewed"}, project.DefinitionOfDone)
             Assert.True(service.HasUnsavedChanges)
         Finally
@@ -43,12 +47,11 @@ Public Class SettingsScreenTests
     <Fact>
     Public Sub ProjectWithoutSettingsGetsThemOnSaveAndARemovedColumnIsDropped()
         Dim project As New SprintProject With {.Name = "Bare", .Settings = Nothing}
-        Dim column As New BoardColumn With {.Name = "Old"}
-        project.BoardColumns.Add(column)
+        project.BoardColumns.Add(New BoardColumn With {.Name = "Old"})
         Dim settings As New SprintProjectSettingsViewModel(NewProjectService(project))
         Assert.Equal(("Sprint {n}", "$"), (settings.SprintNamingPattern, settings.Currency))
 
-        settings.RemoveColumnCommand.Execute(column)
+        settings.RemoveColumnCommand.Execute(settings.BoardColumns(0))
         settings.Currency = "€"
         settings.SaveCommand.Execute(Nothing)
 

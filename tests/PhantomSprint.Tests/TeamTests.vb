@@ -52,6 +52,21 @@ Public Class TeamTests
     End Sub
 
     <Fact>
+    Public Sub EditorOfAMemberShowsTheItemsAssignedToThem()
+        Dim project As New SprintProject With {.Name = "Team"}
+        Dim ana As New TeamMember With {.FirstName = "Ana"}
+        project.TeamMembers.Add(ana)
+        Dim item As New BacklogItem With {.Title = "Login", .AssigneeId = ana.Id}
+        project.Backlog.Add(item)
+        Dim dialogs As New FakeDialogService()
+        Dim team As New TeamListViewModel(NewProjectService(project), dialogs)
+
+        team.EditMemberCommand.Execute(team.FilteredMembers(0))
+
+        Assert.Same(item, Assert.Single(dialogs.MemberEditor.AssignedItems))
+    End Sub
+
+    <Fact>
     Public Sub DeleteRemovesTheSelectedMemberOnlyAfterConfirmation()
         Dim project As New SprintProject With {.Name = "Team"}
         project.TeamMembers.Add(New TeamMember With {.FirstName = "Ana", .DefaultCapacityHours = 30})

@@ -1,6 +1,7 @@
 Imports Phantom_Sprint.Models
 Imports Phantom_Sprint.Services
 Imports Phantom_Sprint.Services.Interfaces
+Imports Phantom_Sprint.ViewModels
 
 ''' <summary>
 ''' Hands every call to a real SprintFileService except the auto-save timer, a WPF
@@ -79,6 +80,8 @@ Friend Class FakeDialogService
     Public NewProject As SprintProject
     Public ClosureResult As SprintClosureResult
     Public ImportResult As PhantomImportResult
+    ''' <summary>The view model the member editor's dialog would show, built as the dialog builds it.</summary>
+    Public MemberEditor As TeamMemberDetailViewModel
     Public ReadOnly Messages As New List(Of String)
 
     Public Shadows Function ShowOpenFileDialog(filter As String) As String Implements ISprintDialogService.ShowOpenFileDialog
@@ -113,7 +116,8 @@ Friend Class FakeDialogService
         Return ClosureResult
     End Function
 
-    Public Shadows Function ShowTeamMemberEditor(member As TeamMember) As Boolean Implements ISprintDialogService.ShowTeamMemberEditor
+    Public Shadows Function ShowTeamMemberEditor(member As TeamMember, project As SprintProject) As Boolean Implements ISprintDialogService.ShowTeamMemberEditor
+        MemberEditor = New TeamMemberDetailViewModel(member, project)
         Return Edit(member)
     End Function
 

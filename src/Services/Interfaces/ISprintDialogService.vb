@@ -23,10 +23,7 @@ Namespace Services.Interfaces
         ''' Returns a SprintClosureResult that callers pass on to CompleteSprint.
         ''' </summary>
         Function ShowSprintClosure(sprint As Sprint, project As SprintProject) As SprintClosureResult
-        ''' <summary>
-        ''' Takes no project, unlike the other editors, whose dialogs receive one.
-        ''' </summary>
-        Function ShowTeamMemberEditor(member As TeamMember) As Boolean
+        Function ShowTeamMemberEditor(member As TeamMember, project As SprintProject) As Boolean
         Function ShowEpicEditor(epic As Epic, project As SprintProject) As Boolean
         Function ShowImpedimentEditor(impediment As Impediment, project As SprintProject) As Boolean
         Function ShowPhantomImport(project As SprintProject) As PhantomImportResult
