@@ -344,6 +344,8 @@ Namespace ViewModels
 
             ' Reached only when a project is loaded, after every field has been written.
             _projectService.MarkDirty()
+            ' The grid gets copies again, so a later edit reaches the project only through another Save.
+            LoadSettings()
         End Sub
 
         Private Sub AddColumn()

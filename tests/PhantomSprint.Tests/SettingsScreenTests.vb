@@ -39,6 +39,9 @@ Public Class SettingsScreenTests
             Assert.Equal((toDo.Id, SprintItemStatus.InProgress, 3, "#F00"), (saved.Id, saved.MappedStatus, saved.WipLimit.Value, saved.Color))
             Assert.Equal({"Tested", "Reviewed"}, project.DefinitionOfDone)
             Assert.True(service.HasUnsavedChanges)
+
+            settings.BoardColumns(0).Name = "Doing 2"
+            Assert.Equal("Doing", saved.Name)
         Finally
             File.Delete(path)
         End Try
