@@ -71,6 +71,8 @@ Partial Public Class CumulativeFlowDiagram
         Dim margin As Double = 40
         Dim chartWidth As Double = canvasWidth - margin * 2
         Dim chartHeight As Double = canvasHeight - margin * 2
+        ' A canvas of 80 or less on a side leaves no plot area, and a bar of negative size throws.
+        If chartWidth <= 0 OrElse chartHeight <= 0 Then Return
 
         ' Draw axes
         DrawLine(ChartCanvas, margin, margin + chartHeight, margin + chartWidth, margin + chartHeight, Brushes.Gray, 1)

@@ -150,6 +150,8 @@ Private Sub RedrawChart()
         Dim chartMargin = 40.0
         Dim chartW = canvasWidth - chartMargin * 2
         Dim chartH = canvasHeight - chartMargin * 2
+        ' A canvas of 80 or less on a side leaves no plot area, and a bar of negative size throws.
+        If chartW <= 0 OrElse chartH <= 0 Then Return
 
         ' Draw axes
         DrawLine(ChartCanvas, chartMargin, chartMargin + chartH, chartMargin + chartW, chartMargin + chartH, Brushes.Gray, 1) ' X

@@ -32,9 +32,9 @@ Public Class EnumToBoolConverter
         ' value the checked one set.
         If TypeOf value Is Boolean AndAlso CBool(value) AndAlso parameter IsNot Nothing Then
             If targetType.IsEnum Then
-                ' Unlike Convert, Enum.Parse is case-sensitive here and throws when the parameter
-                ' names no member.
-                Return [Enum].Parse(targetType, parameter.ToString())
+                ' Like Convert, the name is matched ignoring case; Enum.Parse throws when the
+                ' parameter names no member.
+                Return [Enum].Parse(targetType, parameter.ToString(), True)
             End If
 
             Dim enumName = parameter.ToString()
@@ -42,7 +42,7 @@ Public Class EnumToBoolConverter
             ' Handle nullable enums
             Dim underlyingType = Nullable.GetUnderlyingType(targetType)
             If underlyingType IsNot Nothing AndAlso underlyingType.IsEnum Then
-                Return [Enum].Parse(underlyingType, enumName)
+                Return [Enum].Parse(underlyingType, enumName, True)
             End If
 
             If TypeOf parameter Is [Enum] Then Return parameter

@@ -203,8 +203,10 @@ Public Class BurndownViewModel
                 _allSprints.Add(sprintItem)
             Next
 
-            ' An existing selection is kept across refreshes. A default is picked only when
-            ' nothing is selected yet.
+            ' An existing selection is kept across refreshes while it is still listed, so a sprint
+            ' of a project loaded before is dropped. A default is picked only when nothing is
+            ' selected yet.
+            If _selectedSprint IsNot Nothing AndAlso Not _allSprints.Contains(_selectedSprint) Then SelectedSprint = Nothing
             If _selectedSprint Is Nothing AndAlso _allSprints.Count > 0 Then
                 ' Prefer an active sprint. Because the list is sorted newest end date first, this
                 ' is the active sprint ending last. If there is none, it falls back to the

@@ -441,9 +441,9 @@ Namespace ViewModels
                 Dim newTasks = _phantomProject.Tasks.Where(Function(t) Not existingTaskIds.Contains(t.Id))
                 ' Only phases whose Id matches an epic now in the project are passed on, so tasks
                 ' link only to epics that exist. Epics from earlier imports also match when phases
-                ' are unchecked this time. The query is deferred and reads Epics only when mapping
-                ' enumerates it.
-                Dim phases = _phantomProject.Phases.Where(Function(p) _projectService.CurrentProject.Epics.Any(Function(e) e.Id = p.Id))
+                ' are unchecked this time. A file without phases gives none. The query is deferred
+                ' and reads Epics only when mapping enumerates it.
+                Dim phases = If(_phantomProject.Phases, New List(Of Phase)()).Where(Function(p) _projectService.CurrentProject.Epics.Any(Function(e) e.Id = p.Id))
                 Dim backlogItems = _importService.MapTasksToBacklogItems(newTasks, phases)
                 For Each bi In backlogItems
                     _projectService.CurrentProject.Backlog.Add(bi)

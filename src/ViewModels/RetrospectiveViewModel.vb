@@ -273,7 +273,9 @@ Namespace ViewModels
                     _allSprints.Add(sprintItem)
                 Next
                 ' The first sprint is picked only when nothing is selected yet. A refresh keeps an
-                ' existing selection.
+                ' existing selection while it is still listed, so a sprint of a project loaded
+                ' before is dropped.
+                If _selectedSprint IsNot Nothing AndAlso Not _allSprints.Contains(_selectedSprint) Then SelectedSprint = Nothing
                 If _selectedSprint Is Nothing AndAlso _allSprints.Count > 0 Then
                     SelectedSprint = _allSprints.First()
                 End If

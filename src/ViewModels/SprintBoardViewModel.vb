@@ -246,7 +246,8 @@ Public Class SprintBoardViewModel
         ' Columns are cleared before this check, so an unloaded project or a finished sprint
         ' leaves an empty board.
         If Not _projectService.IsProjectLoaded OrElse ActiveSprint Is Nothing Then
-            OnPropertyChanged(NameOf(HasActiveSprint))
+            ' An empty name announces every property, so the sprint figures clear as well.
+            OnPropertyChanged(String.Empty)
             Return
         End If
 

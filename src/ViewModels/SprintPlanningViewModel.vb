@@ -269,6 +269,9 @@ Public Class SprintPlanningViewModel
             ' IsOverCapacity would be raised against the old average.
             CalculateVelocities()
         End If
+        ' A selection is kept only while it is still listed, so a sprint of a project loaded
+        ' before is dropped.
+        If _selectedSprint IsNot Nothing AndAlso Not _allSprints.Contains(_selectedSprint) Then SelectedSprint = Nothing
 
         ' Select the active sprint by default, otherwise the first planned sprint
         If _selectedSprint Is Nothing AndAlso _allSprints.Count > 0 Then

@@ -324,6 +324,7 @@ Namespace ViewModels
             ' Project properties
             project.Name = _projectName
             project.Description = _projectDescription
+            project.Methodology = _methodology
             project.DefaultSprintDuration = _defaultSprintDuration
             project.PointScale = _pointScale
 

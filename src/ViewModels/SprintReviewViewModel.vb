@@ -125,6 +125,9 @@ Namespace ViewModels
                 For Each s In _projectService.CurrentProject.Sprints.Where(Function(sp) sp.Status = SprintStatus.Completed).OrderByDescending(Function(sp) sp.EndDate)
                     _allSprints.Add(s)
                 Next
+                ' A selection is kept only while it is still listed, so a sprint of a project
+                ' loaded before is dropped.
+                If _selectedSprint IsNot Nothing AndAlso Not _allSprints.Contains(_selectedSprint) Then SelectedSprint = Nothing
 
                 ' Select the most recent completed sprint
                 If _selectedSprint Is Nothing AndAlso _allSprints.Count > 0 Then
@@ -136,9 +139,9 @@ Namespace ViewModels
         Private Sub LoadReviewData()
             _completedItems.Clear()
 
-            ' On this path ReviewNotes keeps its previous text; only the computed header values
-            ' are refreshed.
+            ' On this path the notes are emptied and the computed header values are refreshed.
             If _selectedSprint Is Nothing OrElse Not _projectService.IsProjectLoaded Then
+                ReviewNotes = String.Empty
                 OnPropertyChanged(NameOf(SprintName))
                 OnPropertyChanged(NameOf(SprintVelocity))
                 OnPropertyChanged(NameOf(SprintCommitted))

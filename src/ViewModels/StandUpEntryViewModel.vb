@@ -59,11 +59,12 @@ Namespace ViewModels
                 Return _yesterday
             End Get
             Set(value As String)
-                ' The entry is written only when the value changes. IsLogged depends on all four
-                ' fields, so each setter raises it.
+                ' The entry is written only when the value changes. IsLogged, and StatusText with
+                ' it, depend on all four fields, so each setter raises them.
                 If SetProperty(_yesterday, value) Then
                     _entry.Yesterday = value
                     OnPropertyChanged(NameOf(IsLogged))
+                    OnPropertyChanged(NameOf(StatusText))
                 End If
             End Set
         End Property
@@ -76,6 +77,7 @@ Namespace ViewModels
                 If SetProperty(_today, value) Then
                     _entry.Today = value
                     OnPropertyChanged(NameOf(IsLogged))
+                    OnPropertyChanged(NameOf(StatusText))
                 End If
             End Set
         End Property
@@ -88,6 +90,7 @@ Namespace ViewModels
                 If SetProperty(_blockers, value) Then
                     _entry.Blockers = value
                     OnPropertyChanged(NameOf(IsLogged))
+                    OnPropertyChanged(NameOf(StatusText))
                     OnPropertyChanged(NameOf(HasBlockers))
                 End If
             End Set

@@ -20,7 +20,8 @@ Public Class ChartTests
         Dim project As New SprintProject()
         project.Sprints.Add(sprint)
 
-        Dim burndown As New BurndownViewModel(NewProjectService(project))
+        Dim service = NewProjectService(project)
+        Dim burndown As New BurndownViewModel(service)
 
         Assert.Same(sprint, burndown.SelectedSprint)
         Assert.Equal(11, burndown.IdealSeries.Count)
@@ -32,6 +33,12 @@ Public Class ChartTests
         burndown.ToggleBurndownBurnupCommand.Execute(Nothing)
         Assert.Equal("Burnup Chart", burndown.ChartTitle)
         Assert.Equal({(2, 6.0), (7, 20.0)}, burndown.ProjectionSeries.Select(Function(p) (p.X, p.Y)))
+
+        ' Another project is loaded: its own active sprint is charted.
+        Dim other As New SprintProject()
+        other.Sprints.Add(New Sprint With {.Name = "Other", .Status = SprintStatus.Active, .StartDate = start, .EndDate = start.AddDays(10)})
+        service.CreateProject(other)
+        Assert.Same(other.Sprints(0), burndown.SelectedSprint)
     End Sub
 
     ''' <summary>

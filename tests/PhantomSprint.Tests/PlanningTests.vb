@@ -52,6 +52,11 @@ Public Class PlanningTests
         Assert.Empty(planning.SprintBacklogItems)
         Assert.Equal((False, SprintItemStatus.Backlog), (item.SprintId.HasValue, item.Status))
         Assert.Empty(sprint.ItemIds)
+
+        ' Another project is loaded: the old sprint is no longer selected.
+        service.CreateProject(New SprintProject With {.Name = "Other"})
+        Assert.Null(planning.SelectedSprint)
+        Assert.False(planning.HasSelectedSprint)
     End Sub
 
     <Fact>

@@ -33,6 +33,12 @@ Public Class RetrospectiveTests
             Assert.True(service.HasUnsavedChanges)
             service.SaveProject()
 
+            ' Another project is loaded: the old sprint is dropped, so a save writes nothing into it.
+            service.CreateProject(New SprintProject With {.Name = "Other"})
+            retro.SaveRetrospectiveCommand.Execute(Nothing)
+            Assert.Null(retro.SelectedSprint)
+            Assert.Empty(service.CurrentProject.Retrospectives)
+
             Dim reloaded = NewProjectService()
             reloaded.LoadProject(path)
             Dim again As New RetrospectiveViewModel(reloaded, New FakeDialogService(), sprint.Id)

@@ -23,6 +23,7 @@ Public Class SettingsScreenTests
             Assert.Equal(("Before", "Tested"), (settings.ProjectName, Assert.Single(settings.DefinitionOfDone)))
 
             settings.ProjectName = "After"
+            settings.Methodology = MethodologyTemplate.Kanban
             settings.BoardColumns(0).Name = "Doing"
             settings.AddColumnCommand.Execute(Nothing)
             settings.BoardColumns(1).Name = "Review"
@@ -33,7 +34,7 @@ Public Class SettingsScreenTests
 
             settings.SaveCommand.Execute(Nothing)
 
-            Assert.Equal("After", project.Name)
+            Assert.Equal(("After", MethodologyTemplate.Kanban), (project.Name, project.Methodology))
             Assert.Equal({("Doing", 0), ("Review", 1)}, project.BoardColumns.Select(Function(column) (column.Name, column.SortOrder)))
             Dim saved = project.BoardColumns(0)
             Assert.Equal((toDo.Id, SprintItemStatus.InProgress, 3, "#F00"), (saved.Id, saved.MappedStatus, saved.WipLimit.Value, saved.Color))

@@ -32,6 +32,12 @@ Public Class ShellTests
         review.SaveReviewNotesCommand.Execute(Nothing)
         Dim retro = Assert.Single(project.Retrospectives)
         Assert.Equal((newer.Id, "Demo went well"), (retro.SprintId, retro.Notes))
+
+        ' Another project is loaded: the old sprint and its items and notes are no longer shown.
+        projectService.CreateProject(New SprintProject With {.Name = "Other"})
+        Assert.Null(review.SelectedSprint)
+        Assert.Empty(review.CompletedItems)
+        Assert.Equal(String.Empty, review.ReviewNotes)
     End Sub
 
 End Class

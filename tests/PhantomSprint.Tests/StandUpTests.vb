@@ -56,7 +56,10 @@ Public Class StandUpTests
             Dim ana = standUp.TeamEntries(0)
             Dim bruno = standUp.TeamEntries(1)
 
+            Dim announced As New List(Of String)
+            AddHandler ana.PropertyChanged, Sub(sender, e) announced.Add(e.PropertyName)
             ana.Today = "Review the board"
+            Assert.Contains(NameOf(ana.StatusText), announced)
             bruno.MarkAbsentCommand.Execute(Nothing)
             Assert.Equal(("Review the board", True), (ana.Entry.Today, bruno.Entry.IsAbsent))
             Assert.Equal(("Logged", "Absent", "2/2"), (ana.StatusText, bruno.StatusText, standUp.ParticipationRate))
