@@ -110,15 +110,15 @@ Private Shared Sub OnDataChanged(ByVal d As DependencyObject, ByVal e As Depende
         Dim chart = TryCast(d, VelocityChart)
         If chart IsNot Nothing Then
             ' Unsubscribe from old data
-            Dim oldOc = TryCast(e.OldValue, INotifyCollectionChanged)
-            If oldOc IsNot Nothing Then
-                RemoveHandler oldOc.CollectionChanged, AddressOf chart.OnCollectionChanged
+            Dim oldCollection = TryCast(e.OldValue, INotifyCollectionChanged)
+            If oldCollection IsNot Nothing Then
+                RemoveHandler oldCollection.CollectionChanged, AddressOf chart.OnCollectionChanged
             End If
 
             ' Subscribe to new data
-            Dim newOc = TryCast(e.NewValue, INotifyCollectionChanged)
-            If newOc IsNot Nothing Then
-                AddHandler newOc.CollectionChanged, AddressOf chart.OnCollectionChanged
+            Dim newCollection = TryCast(e.NewValue, INotifyCollectionChanged)
+            If newCollection IsNot Nothing Then
+                AddHandler newCollection.CollectionChanged, AddressOf chart.OnCollectionChanged
             End If
 
             chart.RedrawChart()
@@ -237,37 +237,37 @@ Private Sub DrawComparisonBars(ByVal chartMargin As Double, ByVal chartW As Doub
         ' Draw committed bars (SlateBlue)
         For i = 0 To n - 1
             If i < CommittedData.Count Then
-                Dim h = (CommittedData(i).Y / max) * chartH
-                Dim x = chartMargin + i * groupWidth + (groupWidth * 0.05)
-                Dim bar = New Rectangle() With {
+                Dim committedHeight = (CommittedData(i).Y / max) * chartH
+                Dim committedX = chartMargin + i * groupWidth + (groupWidth * 0.05)
+                Dim committedBar = New Rectangle() With {
                     .Width = barWidth,
-                    .Height = h,
+                    .Height = committedHeight,
                     .Fill = Brushes.SlateBlue
                 }
-                Canvas.SetLeft(bar, x)
-                Canvas.SetTop(bar, chartMargin + chartH - h)
-                ChartCanvas.Children.Add(bar)
+                Canvas.SetLeft(committedBar, committedX)
+                Canvas.SetTop(committedBar, chartMargin + chartH - committedHeight)
+                ChartCanvas.Children.Add(committedBar)
             End If
 
             ' Draw completed bars (accent brush, Teal as fallback)
             If i < CompletedData.Count Then
-                Dim h2 = (CompletedData(i).Y / max) * chartH
-                Dim x2 = chartMargin + i * groupWidth + (groupWidth * 0.05) + barWidth + (groupWidth * 0.05)
-                Dim brush2 As Brush
+                Dim completedHeight = (CompletedData(i).Y / max) * chartH
+                Dim completedX = chartMargin + i * groupWidth + (groupWidth * 0.05) + barWidth + (groupWidth * 0.05)
+                Dim completedBrush As Brush
                 Try
-                    brush2 = TryCast(Me.FindResource("SprintAccent"), Brush)
+                    completedBrush = TryCast(Me.FindResource("SprintAccent"), Brush)
                 Catch
-                    brush2 = Nothing
+                    completedBrush = Nothing
                 End Try
-                If brush2 Is Nothing Then brush2 = Brushes.Teal
-                Dim bar2 = New Rectangle() With {
+                If completedBrush Is Nothing Then completedBrush = Brushes.Teal
+                Dim completedBar = New Rectangle() With {
                     .Width = barWidth,
-                    .Height = h2,
-                    .Fill = brush2
+                    .Height = completedHeight,
+                    .Fill = completedBrush
                 }
-                Canvas.SetLeft(bar2, x2)
-                Canvas.SetTop(bar2, chartMargin + chartH - h2)
-                ChartCanvas.Children.Add(bar2)
+                Canvas.SetLeft(completedBar, completedX)
+                Canvas.SetTop(completedBar, chartMargin + chartH - completedHeight)
+                ChartCanvas.Children.Add(completedBar)
             End If
         Next
     End Sub

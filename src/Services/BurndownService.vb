@@ -17,7 +17,7 @@ Namespace Services
     '''
     '''   ' Get data for chart display
     '''   Dim actual = sprint.DailyBurndown  ' Already stored!
-    '''   Dim ideal = burndownService.CalculateIdealBurndown(sprint)
+    '''   Dim ideal = burndownService.CalculateIdealBurndown(sprint.CommittedPoints, sprint.StartDate, sprint.EndDate)
     '''
     Public Class BurndownService
 
@@ -94,7 +94,7 @@ Namespace Services
 
             ' Find existing entry for today
             Dim todayEntry = sprint.DailyBurndown.FirstOrDefault(Function(e) e.Date.Date = Date.Today)
-            Dim today As New BurndownEntry With {
+            Dim snapshot As New BurndownEntry With {
                 .Date = Date.Today,
                 .RemainingPoints = remainingPoints,
                 .CompletedPoints = completedPoints,
@@ -106,16 +106,16 @@ Namespace Services
             ' update even if other values match.
             If todayEntry IsNot Nothing Then
                 ' Update existing entry — but only if values actually changed
-                If todayEntry.RemainingPoints <> today.RemainingPoints OrElse
-                   todayEntry.CompletedPoints <> today.CompletedPoints OrElse
-                   today.AddedPoints <> 0 OrElse
-                   todayEntry.IdealRemaining <> today.IdealRemaining Then
-                    todayEntry.RemainingPoints = today.RemainingPoints
-                    todayEntry.CompletedPoints = today.CompletedPoints
+                If todayEntry.RemainingPoints <> snapshot.RemainingPoints OrElse
+                   todayEntry.CompletedPoints <> snapshot.CompletedPoints OrElse
+                   snapshot.AddedPoints <> 0 OrElse
+                   todayEntry.IdealRemaining <> snapshot.IdealRemaining Then
+                    todayEntry.RemainingPoints = snapshot.RemainingPoints
+                    todayEntry.CompletedPoints = snapshot.CompletedPoints
                     ' Accumulated rather than replaced, because each call measures growth only
                     ' since today's entry was last written.
-                    todayEntry.AddedPoints += today.AddedPoints
-                    todayEntry.IdealRemaining = today.IdealRemaining
+                    todayEntry.AddedPoints += snapshot.AddedPoints
+                    todayEntry.IdealRemaining = snapshot.IdealRemaining
                 Else
                     ' Leaving early keeps the project from being flagged as changed when nothing
                     ' changed.
@@ -123,7 +123,7 @@ Namespace Services
                 End If
             Else
                 ' Add new entry
-                sprint.DailyBurndown.Add(today)
+                sprint.DailyBurndown.Add(snapshot)
             End If
 
             _projectService.MarkDirty()

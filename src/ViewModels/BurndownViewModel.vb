@@ -197,10 +197,10 @@ Public Class BurndownViewModel
 
         If _projectService.IsProjectLoaded Then
             ' Only active and completed sprints are charted, newest end date first.
-            For Each sprintItem In _projectService.CurrentProject.Sprints _
+            For Each sprint In _projectService.CurrentProject.Sprints _
                 .Where(Function(sp) sp.Status = SprintStatus.Active OrElse sp.Status = SprintStatus.Completed) _
                 .OrderByDescending(Function(sp) sp.EndDate)
-                _allSprints.Add(sprintItem)
+                _allSprints.Add(sprint)
             Next
 
             ' An existing selection is kept across refreshes while it is still listed, so a sprint

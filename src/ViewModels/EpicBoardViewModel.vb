@@ -314,24 +314,24 @@ Public Class EpicBoardViewModel
     Private Sub ApplyFilters()
         _filteredEpics.Clear()
 
-        For Each es In _allEpics
+        For Each summary In _allEpics
             Dim include = True
 
             If Not String.IsNullOrWhiteSpace(_searchText) Then
                 ' A whitespace-only search is ignored. Otherwise the text must appear in the name
                 ' or the description, ignoring case, and the status filter must also match.
-                If es.Epic.Name.IndexOf(_searchText, StringComparison.OrdinalIgnoreCase) < 0 AndAlso
-                   es.Epic.Description.IndexOf(_searchText, StringComparison.OrdinalIgnoreCase) < 0 Then
+                If summary.Epic.Name.IndexOf(_searchText, StringComparison.OrdinalIgnoreCase) < 0 AndAlso
+                   summary.Epic.Description.IndexOf(_searchText, StringComparison.OrdinalIgnoreCase) < 0 Then
                     include = False
                 End If
             End If
 
             ' A FilterStatus of Nothing means every status is shown.
-            If _filterStatus.HasValue AndAlso es.Epic.Status <> _filterStatus.Value Then
+            If _filterStatus.HasValue AndAlso summary.Epic.Status <> _filterStatus.Value Then
                 include = False
             End If
 
-            If include Then _filteredEpics.Add(es)
+            If include Then _filteredEpics.Add(summary)
         Next
     End Sub
 #End Region

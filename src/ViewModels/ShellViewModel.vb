@@ -13,14 +13,14 @@ Namespace ViewModels
     Public Class ShellViewModel
         Inherits ViewModelBase
 
-        ''' <summary>
-        ''' Optional service may be Nothing; it is passed as is to the dashboard, epic board and
-        ''' velocity views.
-        ''' </summary>
         Private ReadOnly _projectService As ISprintProjectService
         Private ReadOnly _navigationService As ISprintNavigationService
         Private ReadOnly _dialogService As ISprintDialogService
         Private ReadOnly _settingsService As ISprintSettingsService
+        ''' <summary>
+        ''' Optional service may be Nothing; it is passed as is to the dashboard, epic board and
+        ''' velocity views.
+        ''' </summary>
         Private ReadOnly _metricsService As IMetricsService
 
         Private _currentViewModel As ViewModelBase
@@ -64,7 +64,7 @@ Namespace ViewModels
             AddHandler _projectService.SprintCompleted, AddressOf OnProjectStateChanged
             ' CurrentViewModel reads from the navigation service and has no backing field, so its
             ' change notification has to come from this event.
-            AddHandler _navigationService.Navigated, AddressOf AddHandler_Navigated
+            AddHandler _navigationService.Navigated, AddressOf OnNavigated
         End Sub
 
         ''' <summary>
@@ -381,8 +381,8 @@ Namespace ViewModels
                     ' Sums the points of Done items in the active sprint; items without points
                     ' count as 0. Example: Done items of 3, 5 and no estimate with 13 committed
                     ' give "8/13 pts".
-                    Dim doneItems As Integer = _projectService.CurrentProject.Backlog.Where(Function(b) b.SprintId.HasValue AndAlso b.SprintId.Value = activeSprint.Id AndAlso b.Status = SprintItemStatus.Done).Sum(Function(b) b.StoryPoints.GetValueOrDefault())
-                    SprintProgressText = $"{doneItems}/{activeSprint.CommittedPoints} pts"
+                    Dim donePoints As Integer = _projectService.CurrentProject.Backlog.Where(Function(b) b.SprintId.HasValue AndAlso b.SprintId.Value = activeSprint.Id AndAlso b.Status = SprintItemStatus.Done).Sum(Function(b) b.StoryPoints.GetValueOrDefault())
+                    SprintProgressText = $"{donePoints}/{activeSprint.CommittedPoints} pts"
                 Else
                     ActiveSprintName = String.Empty
                     ActiveSprintDaysRemaining = String.Empty
@@ -447,7 +447,7 @@ Namespace ViewModels
             _navigationService.NavigateTo(New StartScreenViewModel(_projectService, _dialogService, _settingsService, _navigationService))
         End Sub
 
-        Private Sub AddHandler_Navigated(sender As Object, e As EventArgs)
+        Private Sub OnNavigated(sender As Object, e As EventArgs)
             OnPropertyChanged("CurrentViewModel")
         End Sub
 
