@@ -16,8 +16,7 @@ Namespace Services
         ''' </summary>
         Public Function LoadPhantomFile(filePath As String) As Phantom_Planner.Models.Project Implements IImportService.LoadPhantomFile
             Dim fileService As New Phantom_Planner.Services.FileService()
-            Dim project = fileService.LoadFromFile(filePath)
-            Return project
+            Return fileService.LoadFromFile(filePath)
         End Function
 
         ''' <summary>

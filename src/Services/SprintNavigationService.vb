@@ -41,8 +41,7 @@ Namespace Services
                 ' second view is shown.
                 _backStack.Push(_currentViewModel)
             End If
-            Dim viewModel As ViewModelBase = _viewModelFactory(GetType(T))
-            _currentViewModel = viewModel
+            _currentViewModel = _viewModelFactory(GetType(T))
             RaiseEvent Navigated(Me, EventArgs.Empty)
         End Sub
 

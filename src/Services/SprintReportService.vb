@@ -116,8 +116,7 @@ Public Class SprintReportService
         sb.AppendLine($"{"Title",-40} {"Type",-12} {"Status",-12} {"Points",6}")
         sb.AppendLine(New String("-"c, 72))
         For Each item In backlog
-            Dim titleTruncated = item.Title
-            sb.AppendLine($"{titleTruncated,-40} {item.ItemType,-12} {item.Status,-12} {item.StoryPoints.GetValueOrDefault(),6}")
+            sb.AppendLine($"{item.Title,-40} {item.ItemType,-12} {item.Status,-12} {item.StoryPoints.GetValueOrDefault(),6}")
         Next
         Dim text As String = sb.ToString()
         Dim title As String = text.Split(New String() {Environment.NewLine}, StringSplitOptions.None)(0)

@@ -394,17 +394,17 @@ Namespace ViewModels
         End Sub
 
         Private Sub RemoveSubTask(param As Object)
-            Dim sub_ = TryCast(param, SubTask)
-            If sub_ IsNot Nothing Then
-                Me._subTasks.Remove(sub_)
+            Dim subTask = TryCast(param, SubTask)
+            If subTask IsNot Nothing Then
+                Me._subTasks.Remove(subTask)
                 OnPropertyChanged(NameOf(SubTaskProgress))
             End If
         End Sub
 
         Private Sub ToggleSubTask(param As Object)
-            Dim sub_ = TryCast(param, SubTask)
-            If sub_ IsNot Nothing Then
-                sub_.IsCompleted = Not sub_.IsCompleted
+            Dim subTask = TryCast(param, SubTask)
+            If subTask IsNot Nothing Then
+                subTask.IsCompleted = Not subTask.IsCompleted
                 OnPropertyChanged(NameOf(SubTaskProgress))
             End If
         End Sub
@@ -657,7 +657,7 @@ Namespace ViewModels
                 If Not Me._item.CompletedDate.HasValue Then
                     Me._item.CompletedDate = Date.Now
                 End If
-            ElseIf Me._status <> SprintItemStatus.Done Then
+            Else
                 ' Any status other than Done clears CompletedDate, so reopening an item removes
                 ' its completion date while StartedDate stays.
                 Me._item.CompletedDate = Nothing

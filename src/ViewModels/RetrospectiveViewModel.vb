@@ -46,7 +46,7 @@ Namespace ViewModels
 
             ' Rebuilds the sprint list whenever a project finishes loading, including when this
             ' view is created before any project is open.
-            ListenTo(Of ISprintProjectService)(_projectService, "ProjectLoaded", New EventHandler(Of EventArgs)(Sub(s, e) RefreshSprints()))
+            ListenTo(Of ISprintProjectService)(_projectService, "ProjectLoaded", Sub(s, e) RefreshSprints())
 
             ' RefreshSprints may already have selected the newest sprint. A matching target then
             ' replaces it, which runs LoadRetrospective a second time.
@@ -267,10 +267,10 @@ Namespace ViewModels
         Private Sub RefreshSprints()
             _allSprints.Clear()
             If _projectService.IsProjectLoaded Then
-                For Each sprintItem As Sprint In _projectService.CurrentProject.Sprints _
+                For Each sprint As Sprint In _projectService.CurrentProject.Sprints _
                         .Where(Function(sp) sp.Status = SprintStatus.Completed OrElse sp.Status = SprintStatus.Active) _
                         .OrderByDescending(Function(sp) sp.EndDate)
-                    _allSprints.Add(sprintItem)
+                    _allSprints.Add(sprint)
                 Next
                 ' The first sprint is picked only when nothing is selected yet. A refresh keeps an
                 ' existing selection while it is still listed, so a sprint of a project loaded

@@ -212,8 +212,7 @@ Namespace ViewModels
 
                 ' Only active members are listed; entries of inactive members stay in the project
                 ' but are not shown.
-                Dim vm As New StandUpEntryViewModel(existingEntry, member)
-                _teamEntries.Add(vm)
+                _teamEntries.Add(New StandUpEntryViewModel(existingEntry, member))
             Next
 
             OnPropertyChanged(NameOf(HasActiveSprint))
