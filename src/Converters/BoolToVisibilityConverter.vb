@@ -23,7 +23,7 @@ Public Class BoolToVisibilityConverter
 
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
         ' Hidden converts back to False; only Visible gives True.
-        Return TypeOf value Is Visibility AndAlso CByte(value) = CByte(Visibility.Visible)
+        Return TypeOf value Is Visibility AndAlso DirectCast(value, Visibility) = Visibility.Visible
     End Function
 End Class
 

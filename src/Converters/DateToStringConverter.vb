@@ -35,7 +35,7 @@ Public Function Convert(value As Object, targetType As Type, parameter As Object
         Return String.Empty
     End Function
 
-#Region "ll"
+#Region "ConvertBack"
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
         Dim text = TryCast(value, String)
         ' Blank text yields Nothing so a nullable source is cleared.

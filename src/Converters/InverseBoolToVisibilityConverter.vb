@@ -25,7 +25,7 @@ Public Class InverseBoolToVisibilityConverter
 
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
         ' Only Collapsed gives True; Hidden gives False.
-        Return TypeOf value Is Visibility AndAlso CByte(value) = CByte(Visibility.Collapsed)
+        Return TypeOf value Is Visibility AndAlso DirectCast(value, Visibility) = Visibility.Collapsed
     End Function
 End Class
 

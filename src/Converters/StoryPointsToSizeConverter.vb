@@ -9,7 +9,7 @@ Public Class StoryPointsToSizeConverter
 
         ' Only the parameter "TShirt", in any letter case, switches to size labels. Otherwise the
         ' number is shown as text.
-        If (If(parameter Is Nothing, False, parameter.ToString().Equals("TShirt", StringComparison.OrdinalIgnoreCase))) Then
+        If parameter IsNot Nothing AndAlso parameter.ToString().Equals("TShirt", StringComparison.OrdinalIgnoreCase) Then
             ' Labels follow the TShirt scale's 1, 2, 3, 5 and 8. Its 13, and any other value
             ' including 0, becomes XXL.
             Select Case CInt(value)

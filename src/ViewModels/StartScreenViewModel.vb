@@ -15,7 +15,7 @@ Namespace ViewModels
         Private ReadOnly _settingsService As ISprintSettingsService
         Private ReadOnly _navigationService As ISprintNavigationService
         ''' <summary>
-        ''' Holds copies of the settings list's entries; LoadRecentProjects refills it in place.
+        ''' Holds the settings list's entries; LoadRecentProjects refills it in place.
         ''' </summary>
         Private _recentProjects As New ObservableCollection(Of RecentProjectEntry)()
 

@@ -41,7 +41,7 @@ Partial Public Class EpicEditorDialog
     Private Sub SaveButton_Click(sender As Object, e As RoutedEventArgs)
         ' A blank or whitespace name leaves the dialog open with no message, and the typed values
         ' stay on the epic.
-        If (String.IsNullOrWhiteSpace(_epic.Name) = False) Then
+        If (Not String.IsNullOrWhiteSpace(_epic.Name)) Then
             Me.DialogResult = True
         End If
     End Sub

@@ -61,7 +61,7 @@ Partial Public Class ImpedimentEditorDialog
 
     Private Sub SaveButton_Click(sender As Object, e As RoutedEventArgs)
         ' A blank or whitespace title leaves the dialog open with no message.
-        If (String.IsNullOrWhiteSpace(_impediment.Title) = False) Then
+        If (Not String.IsNullOrWhiteSpace(_impediment.Title)) Then
             Me.DialogResult = True
         End If
     End Sub

@@ -34,7 +34,7 @@ Partial Public Class PhantomImportDialog
 
         ' The dialog closes with True whenever WasCancelled is False, even if the command did not
         ' run. It stays open when DataContext is not the expected view model.
-        If (vm IsNot Nothing AndAlso vm.WasCancelled = False) Then
+        If (vm IsNot Nothing AndAlso Not vm.WasCancelled) Then
             DialogResult = True
             Close()
         End If
